@@ -64,6 +64,88 @@ Public Class SplioGenerateTests
         Assert.Equal(String.Format("100;1;2;{0:yyyy-MM-dd};1430;0;5.00;20.00;120.00;""Dupont Paul""", Now), Lines("orders").Skip(1).Single())
         Assert.Equal({"idTicket;idArticle;remise;TVA;pVente", "100;10;5.00;20.00;120.00"}, Lines("ordersitems"))
         Assert.Equal({"contacts", "orders", "ordersitems", "products", "stores"}, Scopes(FtpDir))
+        Assert.All(IO.Directory.GetFiles(FtpDir), Sub(f) Assert.Equal(IO.File.ReadAllBytes(IO.Path.Combine(folder, IO.Path.GetFileName(f))), IO.File.ReadAllBytes(f)))
         Assert.Equal({2}, OptedOut())
+    End Sub
+    <Fact>
+    Public Sub ContactsWindowAndColumns()
+        def.gConfig.DaysToGenerate = 2
+        Sql("INSERT INTO CarteFidel (id, intitule, moisNaiss, isMailOptOut, observations, dateModif) VALUES (1, 1, 1285, 1, {0}, {1}), (2, 2, NULL, 0, NULL, {2}), (3, 0, NULL, 0, NULL, {3})",
+            "a" & vbNewLine & "b", Now.Date.AddDays(-2), Now.Date.AddDays(-2).AddSeconds(-1), Now.Date.AddDays(-1000))
+        Run()
+        Dim f As String() = Lines("contacts").Skip(1).Single.Split(";"c)
+        Assert.Equal({"1", "-0", "Mr", "12", "85", """a - b"""}, {f(1), f(7), f(9), f(17), f(18), f(20)})
+
+        def.gConfig.GenerateAllFidel = True
+        Run()
+        Assert.Equal(4, Lines("contacts").Length)
+        f = Lines("contacts").Single(Function(l) l.Split(";"c)(1) = "2").Split(";"c)
+        Assert.Equal({"+0", "Mme", "0", "0"}, {f(7), f(9), f(17), f(18)})
+    End Sub
+
+    <Fact>
+    Public Sub ContactOnlyRunSendsContactsSinceYesterday()
+        def.gConfig.DaysToGenerate = 5
+        Sql("INSERT INTO CarteFidel (id, dateModif) VALUES (1, {0}), (2, {1})", Now.Date.AddDays(-1), Now.Date.AddDays(-1).AddSeconds(-1))
+        Assert.True(Run(True), result)
+        Assert.Equal(2, Lines("contacts").Length)
+        Assert.Equal({"contacts"}, Scopes(folder))
+        Assert.Equal({"contacts"}, Scopes(FtpDir))
+    End Sub
+
+    <Fact>
+    Public Sub OrdersCloseOldWebCaissesAndSumTicketLines()
+        def.gConfig.idArtSpeciaux = "900;901"
+        Sql("INSERT INTO Caisse VALUES (1, 1, {0}, 0), (2, 1, {1}, 0), (3, 2, {0}, 0), (4, 2, {1}, 1), (5, 2, {2}, 1)", Now.Date.AddDays(-1), Now, Now.Date.AddDays(-1).AddSeconds(-1))
+        Sql("INSERT INTO Ticket (id, idCaisse, idFidel, optionTicket, heure) VALUES (100, 1, 1, 0, {0}), (101, 4, 1, 2, {0}), (102, 4, 0, 0, {0}), (103, 4, 2, 1, {0}), (104, 2, 1, 0, {0}), (105, 3, 1, 0, {0}), (106, 5, 1, 0, {0})", Now)
+        Sql("INSERT INTO TicketLigne VALUES (100, 10, 5, 20, 120), (100, 900, NULL, 0, 7), (100, 901, 2, 10, 11), (101, 10, 0, 20, 60), (102, 10, 0, 20, 60), (104, 10, 0, 20, 60), (106, 10, 0, 20, 60)")
+        Run()
+        Dim orders As String()() = Lines("orders").Skip(1).Select(Function(l) l.Split(";"c)).ToArray
+        Assert.Equal({"100", "103"}, orders.Select(Function(o) o(0)).OrderBy(Function(s) s))
+        Assert.Equal({"18.00", "7.00", "21.00"}, orders.First(Function(o) o(0) = "100").Skip(5).Take(3))
+        Assert.Equal({"100", "100", "100"}, Lines("ordersitems").Skip(1).Select(Function(l) l.Split(";"c)(0)))
+        Using cx As New dcSplioDataContext(def.gCxString)
+            Assert.Equal({1, 4, 5}, cx.Caisse.Where(Function(c) c.closed).Select(Function(c) c.id).OrderBy(Function(i) i))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NothingSentWhenTransferIsOff()
+        def.gConfig.FTPDoTransfer = False
+        Run()
+        Assert.Equal(5, Scopes(folder).Length)
+        Assert.Empty(IO.Directory.GetFiles(FtpDir))
+    End Sub
+
+    <Fact>
+    Public Sub ContactsColumnCountMismatchSkipsOnlyContacts()
+        def.gConfig.headers.First(Function(h) h.OutputType = def.OutputFileType.Contacts).FileHeader &= ";extra"
+        IO.File.WriteAllLines(report, {"id;email"})
+        Assert.False(Run())
+        Assert.Contains("Erreur dans le nombre de colonnes", result)
+        Assert.Equal({"orders", "ordersitems", "products", "stores"}, Scopes(folder))
+        Assert.Equal({"orders", "ordersitems", "products", "stores"}, Scopes(FtpDir))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownIntituleAndBadSpecialArticlesFailTheirFiles()
+        def.gConfig.idArtSpeciaux = "900;"
+        Sql("INSERT INTO CarteFidel (id, intitule) VALUES (1, 9)")
+        IO.File.WriteAllLines(report, {"id;email"})
+        Assert.False(Run())
+        Assert.Equal({"ordersitems", "products", "stores"}, Scopes(FtpDir))
+    End Sub
+
+    <Fact>
+    Public Sub BadOrMissingOptOutReportFailsTheRun()
+        Sql("INSERT INTO CarteFidel (id) VALUES (1), (2)")
+        IO.File.WriteAllLines(report, {"id;email", "x;bad", """2"";c@d.fr"})
+        Assert.False(Run())
+        Assert.Contains("Erreur lecture OptOut", result)
+        Assert.Equal({2}, OptedOut())
+
+        IO.File.Delete(report)
+        Assert.False(Run())
+        Assert.Equal(5, Scopes(FtpDir).Length)
     End Sub
 End Class
