@@ -309,7 +309,7 @@ Partial Public Class SplioGenerate
                     For Each t In v
                         Dim tot As Decimal = 0
                         Dim remise As Decimal = 0
-                        Dim ht As Decimal = 0
+                        Dim tva As Decimal = 0
                         ' opt is still a query, so this Where sends one database query per ticket.
                         For Each l In opt.Where(Function(tl) tl.idTicket = t.id)
                             If l.remise IsNot Nothing Then
@@ -317,14 +317,14 @@ Partial Public Class SplioGenerate
                             End If
                             ' This adds the tax part contained in a tax-inclusive price, e.g.
                             ' pVente 120 at TVA 20 adds 120*0.2/1.2 = 20.
-                            ht += (l.pVente * l.TVA / 100) / (1 + (l.TVA) / 100)
+                            tva += (l.pVente * l.TVA / 100) / (1 + (l.TVA) / 100)
                             If aSpeArt.Contains(l.idArticle) Then
                                 tot += l.pVente
                             End If
                         Next
 
                         w.WriteLine(String.Format("{0};{1};{2};{3:yyyy-MM-dd};{4:HHmm};{5};{6};{7:N2};{8};""{9}""",
-                                              t.id, t.idFidel, t.idMag, t.date, t.heure, tot, remise, ht, t.montant, t.Vendeur))
+                                              t.id, t.idFidel, t.idMag, t.date, t.heure, tot, remise, tva, t.montant, t.Vendeur))
                     Next
                 End Using
 
