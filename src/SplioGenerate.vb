@@ -283,7 +283,7 @@ Partial Public Class SplioGenerate
                 End If
 
                 'Jointure Tickets / Caisses sur ID
-                Dim v = (
+                Dim tickets = (
                     From t In cx.Ticket
                     Join c In cx.Caisse On t.idCaisse Equals c.id
                     Where c.date >= Now.Date.AddDays(-days) And c.closed = True And (t.optionTicket And 2) = 0 And t.idFidel <> 0
@@ -300,18 +300,18 @@ Partial Public Class SplioGenerate
                     aSpeArt = New List(Of Long)
                 End If
 
-                Dim opt = (From l In cx.TicketLigne
-                           Select l.idTicket, l.idArticle, l.remise, l.TVA, l.pVente)
+                Dim lignes = (From l In cx.TicketLigne
+                              Select l.idTicket, l.idArticle, l.remise, l.TVA, l.pVente)
 
                 Using w As New IO.StreamWriter(fileName, False, Text.Encoding.UTF8)
                     w.WriteLine(def.gConfig.headers.First(Function(x) x.OutputType = def.OutputFileType.Orders).FileHeader)
 
-                    For Each t In v
+                    For Each t In tickets
                         Dim tot As Decimal = 0
                         Dim remise As Decimal = 0
                         Dim tva As Decimal = 0
-                        ' opt is still a query, so this Where sends one database query per ticket.
-                        For Each l In opt.Where(Function(tl) tl.idTicket = t.id)
+                        ' lignes is still a query, so this Where sends one database query per ticket.
+                        For Each l In lignes.Where(Function(tl) tl.idTicket = t.id)
                             If l.remise IsNot Nothing Then
                                 remise += l.remise
                             End If
@@ -328,7 +328,7 @@ Partial Public Class SplioGenerate
                     Next
                 End Using
 
-                result &= String.Format("{0} lignes{1}", v.Count, vbNewLine)
+                result &= String.Format("{0} lignes{1}", tickets.Count, vbNewLine)
             End Using
 
             Return True
