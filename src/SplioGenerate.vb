@@ -149,8 +149,6 @@ Partial Public Class SplioGenerate
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Shared Function Contacts(ByVal fileName As String, days As Integer, ByRef result As String) As Boolean
-        Dim ext As ExtInfoResult = New ExtInfoResult()
-
         'Vérifier que la configuration est OK
         Dim nExpected As Integer = def.gConfig.headers.First(Function(x) x.OutputType = def.OutputFileType.Contacts).FileHeader.Split(";"c).Count
         Dim nExpectedSQL As Integer = def.gConfig.headers.First(Function(x) x.OutputType = def.OutputFileType.Contacts).SyvozaFields.Split(";"c).Count
