@@ -315,7 +315,7 @@ Partial Public Class SplioGenerate
                             End If
                             ' This adds the tax part contained in a tax-inclusive price, e.g.
                             ' pVente 120 at TVA 20 adds 120*0.2/1.2 = 20.
-                            tva += (l.pVente * l.TVA / 100) / (1 + (l.TVA) / 100)
+                            tva += (l.pVente * l.TVA / 100) / (1 + l.TVA / 100)
                             If aSpeArt.Contains(l.idArticle) Then
                                 tot += l.pVente
                             End If
